@@ -486,7 +486,7 @@ Public Class Connect
         Try
             If sPath <> "" Then
                 Dim sEnvPath As String
-                sEnvPath = System.Environment.GetEnvironmentVariable("PATH", EnvironmentVariableTarget.Machine)
+                sEnvPath = System.Environment.GetEnvironmentVariable("PATH", EnvironmentVariableTarget.Process)
                 sEnvPath += ";"
                 ' The appended ";" lets a match on the last entry be found, the same as in
                 ' OnConnection.
