@@ -298,6 +298,7 @@ Public Class Connect
         ' The dialog is modal, so the host window waits until About is closed.
         oAbout = New fAbout(applicationObject, My.Application.Info.ProductName, My.Application.Info.Version.ToString)
         oAbout.ShowDialog()
+        oAbout.Dispose()
         oAbout = Nothing
     End Sub
 
