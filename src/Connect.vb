@@ -1,7 +1,7 @@
 Imports Extensibility
 Imports System.Runtime.InteropServices
 Imports Microsoft.Office.Core
-Imports Microsoft.office.interop
+Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Interop.Word
 Imports Microsoft.Office.Interop.PowerPoint
 Imports Microsoft.Office.Interop.Excel
